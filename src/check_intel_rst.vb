@@ -225,7 +225,11 @@ Module check_intel_rst
             Loop
 
             ' Drops the trailing " - " left by the last entry. If nothing was parsed the output is
-            ' empty, Substring gets length -3 and throws, and the catch reports UNKNOWN.
+            ' empty, Substring gets length -3 and throws, and the catch reports UNKNOWN. With no
+            ' volume and no disk read, no state was set and the code is still -1: that is UNKNOWN.
+            If ReturnCode = -1 Then
+                ExitToNagios(UNKNOWN, "UNKNOWN: No volume or disk found. " & output.Substring(0, output.Length - 3))
+            End If
             ExitToNagios(ReturnCode, output.Substring(0, output.Length - 3))
 
         Catch ex As Exception

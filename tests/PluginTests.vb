@@ -105,12 +105,12 @@ Public Class PluginTests
     End Sub
 
     <Theory>
-    <InlineData("path=/nonexistent", "UNKNOWN: File not found (/nonexistent\rstcli.exe)")>
-    <InlineData("path", "UNKNOWN: Internal Plugin Error.")>
-    <InlineData("path={0}", "UNKNOWN: Internal Plugin Error.")>
-    Public Sub ErrorPaths_AreUnknown(arg As String, status As String)
-        ' With the stand-in's path, the report is one in which nothing is found.
-        Dim r = Run("nothing here" & vbLf, {String.Format(arg, StandIn)})
+    <InlineData("path=/nonexistent", "UNKNOWN: File not found (/nonexistent\rstcli.exe)", "")>
+    <InlineData("path", "UNKNOWN: Internal Plugin Error.", "")>
+    <InlineData("path={0}", "UNKNOWN: Internal Plugin Error.", "nothing here" & vbLf)>
+    <InlineData("path={0}", "UNKNOWN: No volume or disk found. SATA", Controller)>
+    Public Sub ErrorPaths_AreUnknown(arg As String, status As String, report As String)
+        Dim r = Run(report, {String.Format(arg, StandIn)})
         Assert.StartsWith(status, r.Out)
         Assert.Equal(3, r.Code)
     End Sub
