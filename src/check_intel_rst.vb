@@ -197,9 +197,9 @@ Module check_intel_rst
                 ' This is an exact, case-sensitive match. Any other state is CRITICAL, including
                 ' "notSet" when no State line was read.
                 If drive.State.Equals("Normal") Then
-                    ReturnCode = 0 'OK
+                    ReturnCode = OK
                 Else
-                    ReturnCode = 2 'CRITICAL
+                    ReturnCode = CRITICAL
                 End If
             Loop
 
@@ -214,12 +214,12 @@ Module check_intel_rst
 
                 If physic.State.Equals("Normal") Then
                     output &= "Disk: " & physic.ID & ", " & physic.Size & ", (" & physic.State & ") - "
-                    ReturnCode = 0 'OK
+                    ReturnCode = OK
                 Else
                     ' Model and serial number are added only for disks that are not in Normal
                     ' state.
                     output &= "Disk: " & physic.ID & ", " & physic.Size & ", (" & physic.State & ") - Model: " & physic.Model & " - SNR: " & physic.SerialNumber & " - "
-                    ReturnCode = 2 'CRITICAL
+                    ReturnCode = CRITICAL
                 End If
 
             Loop
@@ -236,7 +236,7 @@ Module check_intel_rst
             If debug Then
                 Console.WriteLine("Exception" & ex.StackTrace)
             End If
-            ExitToNagios(3, "UNKNOWN: Internal Plugin Error. " & ex.Message)
+            ExitToNagios(UNKNOWN, "UNKNOWN: Internal Plugin Error. " & ex.Message)
         End Try
 
     End Sub
@@ -283,13 +283,13 @@ Module check_intel_rst
         ' output.
         timer.Enabled = False
 
-        If (returnCode = 0) Then 'OK
+        If (returnCode = OK) Then
             Console.WriteLine("RST RAID OK: " & message & vbCrLf)
-        ElseIf (returnCode = 1) Then 'WARNING
+        ElseIf (returnCode = WARNING) Then
             Console.WriteLine("RST RAID WARNING: " & message & vbCrLf)
-        ElseIf (returnCode = 2) Then 'CRITICAL
+        ElseIf (returnCode = CRITICAL) Then
             Console.WriteLine("RST RAID CRITICAL: " & message & vbCrLf)
-        ElseIf (returnCode = 3) Then 'UNKNOWN
+        ElseIf (returnCode = UNKNOWN) Then
             Console.WriteLine(message & vbCrLf)
         End If
         ' The status code becomes the process exit code.
@@ -297,7 +297,7 @@ Module check_intel_rst
     End Sub
 
     Sub pluginTimedout(ByVal sender As Object, ByVal e As System.EventArgs) Handles timer.Elapsed
-        ExitToNagios(3, "UNKNOWN: Plugin terminated. Timeout achieve (" & timeout & " sec)")
+        ExitToNagios(UNKNOWN, "UNKNOWN: Plugin terminated. Timeout achieve (" & timeout & " sec)")
     End Sub
 
     Sub PrintHelp()
